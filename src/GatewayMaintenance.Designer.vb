@@ -2,6 +2,13 @@
 Partial Class GatewayMaintenance
     Inherits System.ServiceProcess.ServiceBase
 
+    Public Sub New()
+        MyBase.New()
+
+        ' This call is required by the Component Designer.
+        InitializeComponent()
+    End Sub
+
     'UserService overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

@@ -59,10 +59,10 @@ Public Class GatewayMaintenance
             ' so HttpClient calls in this process keep the default chain and name checks.
             ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(Function(sender As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, policyErrors As System.Net.Security.SslPolicyErrors) policyErrors = System.Net.Security.SslPolicyErrors.None)
 
-            ' Strips the executable name from the entry assembly path to get the install folder,
-            ' e.g. C:\Gateway\PasswordstateGatewayMaintenance.exe gives C:\Gateway; the logs
+            ' The install folder is the one that holds the entry assembly, e.g.
+            ' C:\Gateway\PasswordstateGatewayMaintenance.exe gives C:\Gateway; the logs
             ' folder and gateway.conf are found relative to it.
-            GlobalSettings.GatewayFolder = Assembly.GetEntryAssembly().Location.ToString.Replace("\PasswordstateGatewayMaintenance.exe", "")
+            GlobalSettings.GatewayFolder = Path.GetDirectoryName(Assembly.GetEntryAssembly().Location)
 
             Common.AddLogging("General", "Passwordstate Gateway Maintenance Service Started")
 
