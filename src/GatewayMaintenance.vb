@@ -109,13 +109,14 @@ Public Class GatewayMaintenance
     ''' </summary>
     Shared Function APIAlive() As Boolean
         APIAlive = False
+        Dim client As HttpClient = New HttpClient With {
+            .Timeout = TimeSpan.FromSeconds(30)
+        }
+        Dim response As HttpResponseMessage = Nothing
         Try
             Dim strCall As String = (GlobalSettings.PasswordstateURL & "/gatewaymaintenance/apialive/" & GlobalSettings.SiteID)
-            Dim client As HttpClient = New HttpClient With {
-                .Timeout = TimeSpan.FromSeconds(30)
-            }
 
-            Dim response As HttpResponseMessage = client.GetAsync(strCall).Result
+            response = client.GetAsync(strCall).Result
 
             If response.StatusCode = HttpStatusCode.OK Then
                 APIAlive = True
@@ -125,12 +126,12 @@ Public Class GatewayMaintenance
                 GlobalSettings.OkayToProccess = False
             End If
 
-            response.Dispose()
-            client.Dispose()
-
         Catch ex As Exception
             GlobalSettings.OkayToProccess = False
             Common.AddLogging("General", "Error exception executing call APIAlive(). Error = " & ex.Message.ToString & " - " & If(ex.InnerException Is Nothing, "", ex.InnerException.ToString))
+        Finally
+            If response IsNot Nothing Then response.Dispose()
+            client.Dispose()
         End Try
     End Function
 
@@ -176,8 +177,9 @@ Public Class GatewayMaintenance
 
     ''' <summary>
     ''' Fires every five minutes. Recordings are checked on every tick, but log pruning runs only
-    ''' when the tick's hour is 00, 06, 12 or 18 and its minute is 00. For example, 12:00:40
-    ''' qualifies and 12:03 does not.
+    ''' when the tick's hour is 00, 06, 12 or 18 and its minute is below 5, so one tick in each
+    ''' such hour qualifies whatever minute the service started at. For example, 12:03:40
+    ''' qualifies and 12:05 does not.
     ''' </summary>
     Private Sub Process_Timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Process_Timer.Elapsed
         Try
@@ -192,7 +194,7 @@ Public Class GatewayMaintenance
             ' are to be executed or not
             '*******************************************************************
             If Not ((DatePart("h", dateForProcessing).ToString("D2") = "00" Or DatePart("h", dateForProcessing).ToString("D2") = "06" Or DatePart("h", dateForProcessing).ToString("D2") = "12" Or DatePart("h", dateForProcessing).ToString("D2") = "18") And
-                    DatePart("n", dateForProcessing).ToString("D2") = "00") Then
+                    DatePart("n", dateForProcessing) < 5) Then
             Else
                 ' Reached only through the Else of the negated test, that is when both the hour
                 ' and the minute conditions hold.
@@ -226,10 +228,11 @@ Public Class GatewayMaintenance
     ''' status is logged and nothing is deleted.
     ''' </summary>
     Sub DeleteSessionRecordingFiles()
+        Dim client As HttpClient = New HttpClient()
+        Dim response As HttpResponseMessage = Nothing
         Try
             Dim strCall As String = (GlobalSettings.PasswordstateURL & "/gatewaymaintenance/recordedsessions/" & GlobalSettings.SiteID)
-            Dim client As HttpClient = New HttpClient()
-            Dim response As HttpResponseMessage = client.GetAsync(strCall).Result
+            response = client.GetAsync(strCall).Result
 
             If response.StatusCode = HttpStatusCode.OK Then
                 Dim jsonResponse As String = response.Content.ReadAsStringAsync().Result
@@ -277,8 +280,6 @@ Public Class GatewayMaintenance
                     End If
                 End If
 
-                response.Dispose()
-                client.Dispose()
                 dt.Dispose()
 
             Else
@@ -288,6 +289,9 @@ Public Class GatewayMaintenance
 
         Catch ex As Exception
             Common.LogHTTPException("DeleteSessionRecordingFiles", ex, False)
+        Finally
+            If response IsNot Nothing Then response.Dispose()
+            client.Dispose()
         End Try
     End Sub
 

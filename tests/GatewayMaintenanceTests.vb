@@ -104,6 +104,10 @@ Public Class RecordingTests
 
     <Fact>
     Sub ProcessTimer_DeletesListedRecordingsUnderRecdirOnly()
+        Dim oldLog As String = Path.Combine(Folder, "logs", "tick.log")
+        Directory.CreateDirectory(Path.GetDirectoryName(oldLog))
+        File.WriteAllText(oldLog, "")
+        File.SetLastWriteTime(oldLog, Now().AddDays(-15))
         ' The missing file comes first: were it not skipped, the loop would end before a.rec.
         Using api As New ApiStub("{""site1"": [""site2/missing.rec"", ""../x.rec"", ""site1/a.rec""]}")
             SetUrl(api.Url)
@@ -113,6 +117,9 @@ Public Class RecordingTests
             Assert.True(WaitFor(Function() Not File.Exists(Path.Combine(recordings, "site1", "a.rec"))))
             Assert.True(File.Exists(Path.Combine(Folder, "gateway", "x.rec")))
             Assert.Contains("3 session recordings found", GeneralLog())
+            ' Ticks in the first five minutes of 00, 06, 12 and 18 o'clock also prune old logs; the
+            ' README's test command starts the clock at 06:02, whatever minute the timer started.
+            Assert.Equal({0, 6, 12, 18}.Contains(Now().Hour) AndAlso Now().Minute < 5, WaitFor(Function() Not File.Exists(oldLog)))
         End Using
     End Sub
 
