@@ -35,7 +35,7 @@ Public Class GatewayMaintenance
     Protected Overrides Sub OnStop()
     End Sub
 
-    Private Sub Initialise_Timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Initialise_Timer.Elapsed
+    Private Sub Initialise_Timer_Elapsed(ByVal sender As Object, ByVal e As EventArgs) Handles Initialise_Timer.Elapsed
         Try
             InitialiseService()
         Catch ex As Exception
