@@ -128,7 +128,7 @@ Public Class GatewayMaintenance
 
         Catch ex As Exception
             GlobalSettings.OkayToProccess = False
-            Common.AddLogging("General", "Error exception executing call APIAlive(). Error = " & ex.Message.ToString & " - " & If(ex.InnerException Is Nothing, "", ex.InnerException.ToString))
+            Common.AddLogging("General", "Error exception executing call APIAlive(). Error = " & ex.Message & " - " & If(ex.InnerException Is Nothing, "", ex.InnerException.ToString))
         Finally
             If response IsNot Nothing Then response.Dispose()
             client.Dispose()
@@ -154,7 +154,7 @@ Public Class GatewayMaintenance
                 ' URLs on the hosted API domain are used as given, minus trailing slashes; all
                 ' others get /api added, so a value ending '/passwordstate/' becomes
                 ' '.../passwordstate/api'.
-                If strPasswordstateURL.ToString.ToString.ToLower.Contains("api.hostedvault.example") Then
+                If strPasswordstateURL.ToLower.Contains("api.hostedvault.example") Then
                     strPasswordstateURL = strPasswordstateURL.TrimEnd("/"c)
                 Else
                     strPasswordstateURL = strPasswordstateURL.TrimEnd("/"c) + "/api"
@@ -165,7 +165,7 @@ Public Class GatewayMaintenance
 
         Catch ex As Exception
             GetAppSettings = False
-            If ex.Message.ToString.Contains("Object reference not set to an instance of an object") Then
+            If ex.Message.Contains("Object reference not set to an instance of an object") Then
                 Common.AddLogging("General", "An error has occurred executing the call 'GetAppSettings' - it appears either the URL key could not be found in the PasswordstateGatewayMaintenance.exe.config file.")
                 EventLog.WriteEntry("An error has occurred executing the call 'GetAppSettings' - it appearsthe URL key could not be found in the PasswordstateGatewayMaintenance.exe.config file.", EventLogEntryType.Error)
             Else
@@ -264,7 +264,7 @@ Public Class GatewayMaintenance
                             ' Folder and file name are joined with no separator added, and forward
                             ' slashes become backslashes. recdir 'recordings\' with FileName
                             ' 'site1/a.rec' gives GatewayFolder\gateway\recordings\site1\a.rec.
-                            Dim FileToDelete As String = (recordingFileNameWithPath + recordingFileNameToDelete.ToString.Replace("/", "\"))
+                            Dim FileToDelete As String = (recordingFileNameWithPath + recordingFileNameToDelete.Replace("/", "\"))
 
                             ' Deletes only when the resolved path stays under the recording folder
                             ' and the file exists; missing files are skipped without logging.
@@ -323,7 +323,7 @@ Public Class GatewayMaintenance
         Dim objReader As New StreamReader(confFile)
 
         Do While objReader.Peek() >= 0
-            Dim line As String = objReader.ReadLine().ToString.ToLower
+            Dim line As String = objReader.ReadLine().ToLower
             If line.Contains("recdir =") Then
                 QueryGatewayRecordingFolder = line.Replace("\\", "\")
 
@@ -341,7 +341,7 @@ Public Class GatewayMaintenance
     ''' </summary>
     Sub DeleteEmptyFolders(ByVal startLocation As String)
         For Each folder In Directory.GetDirectories(startLocation)
-            If folder.ToString.ToLower.Contains(".disposable") Or folder.ToString.ToLower.Contains("temp") Then
+            If folder.ToLower.Contains(".disposable") Or folder.ToLower.Contains("temp") Then
                 '******************************************************************************************
                 ' This will ensure that the .Disposable directories or any folders with Temp in the path
                 ' are not accidently deleted if they are empty.
