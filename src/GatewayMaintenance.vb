@@ -193,7 +193,7 @@ Public Class GatewayMaintenance
             ' OK now do a few checks of dates/times to see if the processes in this if statement
             ' are to be executed or not
             '*******************************************************************
-            If Not ((DatePart("h", dateForProcessing).ToString("D2") = "00" Or DatePart("h", dateForProcessing).ToString("D2") = "06" Or DatePart("h", dateForProcessing).ToString("D2") = "12" Or DatePart("h", dateForProcessing).ToString("D2") = "18") And
+            If Not ((DatePart("h", dateForProcessing) = 0 Or DatePart("h", dateForProcessing) = 6 Or DatePart("h", dateForProcessing) = 12 Or DatePart("h", dateForProcessing) = 18) And
                     DatePart("n", dateForProcessing) < 5) Then
             Else
                 ' Reached only through the Else of the negated test, that is when both the hour
