@@ -240,7 +240,6 @@ Public Class GatewayMaintenance
                 Dim recordingFolder As String = ""
                 Dim recordingFileNameWithPath As String
                 Dim recordingFileNameToDelete As String = ""
-                Dim gatewayFolder As String = GlobalSettings.GatewayFolder
 
                 ' Reads recdir from gateway.conf; an empty result skips all deletions without
                 ' logging.
@@ -259,7 +258,7 @@ Public Class GatewayMaintenance
                             If recordingFolder.Contains(":\") Then
                                 recordingFileNameWithPath = recordingFolder
                             Else
-                                recordingFileNameWithPath = (gatewayFolder & "\gateway\") + recordingFolder
+                                recordingFileNameWithPath = (GlobalSettings.GatewayFolder & "\gateway\") + recordingFolder
                             End If
                             ' Folder and file name are joined with no separator added, and forward
                             ' slashes become backslashes. recdir 'recordings\' with FileName
